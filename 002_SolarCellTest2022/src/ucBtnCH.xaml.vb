@@ -1,0 +1,7 @@
+''' <summary>
+''' The code-behind declares no members.
+''' </summary>
+Public Class ucBtnCH
+
+
+End Class
