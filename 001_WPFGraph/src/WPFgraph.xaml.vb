@@ -418,6 +418,8 @@ Partial Public Class WPFgraph
             Else
                 yAxis.SetScale(Yr(mp1.Y), Yr(mp2.Y))
             End If
+            ' Forgets the rectangle, so that a later click without a drag does not zoom again.
+            selectionRect.Width = 0
             RedrawAll()
         End If
     End Sub
