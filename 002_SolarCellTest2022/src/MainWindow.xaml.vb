@@ -65,7 +65,7 @@ Partial Public Class MainWindow
             cmboItem.Content = mainVM.channels(i).channelName
 
             'Checking if the measurement of the channel is stopped
-            If mainVM.channels(i).measurement.status = eMeasurementStatus.stopped Then
+            If mainVM.channels(i).measurement.status = eStatus.none Then
                 'Yes, enable cmboItem
                 cmboItem.IsEnabled = True
             Else
@@ -133,7 +133,7 @@ Partial Public Class MainWindow
                 mainVM.needToRedrawIV = True
             End If
 
-            meas.status = eMeasurementStatus.active
+            meas.status = eStatus.running
             ' A due time of now makes the measurement due immediately.
             meas.dueTime = Now
         ElseIf btnStartStopPause.Header = "Paused" Then
@@ -141,7 +141,7 @@ Partial Public Class MainWindow
             ' one without an owner becomes active without being requeued or rescheduled.
             If meas.recurrent Then
 
-                meas.status = eMeasurementStatus.active
+                meas.status = eStatus.running
                 Dim chan As clsChannelVM
                 If meas.owner IsNot Nothing Then
                     chan = meas.owner
@@ -157,7 +157,7 @@ Partial Public Class MainWindow
         ElseIf btnStartStopPause.Header = "Stop" Then
             ' Stopping resets the type to IV, the time study type to 0 and the data folder, so the
             ' next start does not reuse them.
-            meas.status = eMeasurementStatus.stopped
+            meas.status = eStatus.none
             meas.measurementType = eMeasurementType.IV
             mainVM.selectedChannel.timeStudyMeasurementTypeIndex = 0
             mainVM.selectedChannel.setVoltageToZeroAfterMeas = True

@@ -567,9 +567,9 @@ Public Class clsMainVM
 
             Dim txt As String
 
-            ' With a Keithley2636A and more than one num8ch, the 1-based SMU number is prefixed:
+            ' With an 8-channel SMU and more than one num8ch, the 1-based SMU number is prefixed:
             ' SMUindex 1 gives "SMU2 " before the channel text.
-            If SMU.info.IDN = eSMUmodels.Keithley2636A And num8ch > 1 Then
+            If SMU.info.IDN = instrumentIDNs.SMU8C And num8ch > 1 Then
                 txt = "SMU" & (ch.SMUindex + 1) & " " & ch.btnCHcontent
             Else
                 txt = ch.btnCHcontent

@@ -328,7 +328,7 @@ Public Class clsSMU
             Dim bytes() As Byte = BitConverter.GetBytes(L)
             Dim msg() As Byte = {102, 48, bytes(1), bytes(0), 0, 52}
             sendMsg(msg)
-            Threading.Thread.Sleep(50)
+            System.Threading.Thread.Sleep(50)
             Do While flBusy
             Loop
         End If
@@ -344,7 +344,7 @@ Public Class clsSMU
             Dim bytes() As Byte = BitConverter.GetBytes(L)
             Dim msg() As Byte = {102, 49, bytes(1), bytes(0), 0, 52}
             sendMsg(msg)
-            Threading.Thread.Sleep(50)
+            System.Threading.Thread.Sleep(50)
             Do While flBusy
             Loop
         End If
@@ -575,7 +575,7 @@ Public Class clsSMU
                 Dim bytes() As Byte = BitConverter.GetBytes(L)
                 Dim msg() As Byte = {102, 43, bytes(1), bytes(0), 0, 52}
                 sendMsg(msg)
-                Threading.Thread.Sleep(50)
+                System.Threading.Thread.Sleep(50)
                 Do While flBusy
                 Loop
             End If
@@ -597,7 +597,7 @@ Public Class clsSMU
     Public Sub selectMUXchannel(channelIndex As Integer)
         Dim bytes() As Byte = BitConverter.GetBytes(channelIndex)
         sendMsg({102, 11, bytes(1), bytes(0), 0, 52})
-        Threading.Thread.Sleep(100)
+        System.Threading.Thread.Sleep(100)
         Do While flBusy
         Loop
     End Sub

@@ -327,7 +327,7 @@ Module mdlIO
             Dim channelIndex As Integer = Int(sr.ReadLine())
             Dim ch As clsChannelVM = mainVM.channels(channelIndex)
 
-            If ch.measurement.recurrent And ch.measurement.status = clsMeasurementVM.eStatus.running Then
+            If ch.measurement.recurrent And ch.measurement.status = eStatus.running Then
                 System.Windows.Forms.MessageBox.Show("Cannot change parameters for an active channel")
                 Exit Sub
             End If

@@ -162,7 +162,7 @@ Module mdlInitiate
         ' SMU8C channel labels repeat per instrument ("CH1".."CH8"), so their calibration entries
         ' get an "SMU n" prefix. Only these channels report temperature/humidity capability.
         For Each channel In mainVM.channels
-            Dim smu As clsSMU = SMU(channel.SMUindex)
+            Dim smu As clsSMU = mdlDeclarations.SMU(channel.SMUindex)
             If smu.info.IDN = instrumentIDNs.SMU8C Then
                 channelListCalCell.Add(New ComboBoxItem With {.Content = "SMU" & channel.SMUindex + 1 & " " & channel.btnCHcontent})
                 channel.canMeasureTempHum = True

@@ -571,16 +571,16 @@ Module mdlMeasure
             Dim ch As clsChannelVM = m.owner
             If ch.ivMeasureMode = eIVMeasureMode.fwd Then
                 Await Task.Run(Sub() MeasureIV(m.owner, 0))
-                If Not m.recurrent Then m.status = eMeasurementStatus.finished
+                If Not m.recurrent Then m.status = eStatus.finished
             ElseIf ch.ivMeasureMode = eIVMeasureMode.bwd Then
                 Await Task.Run(Sub() MeasureIV(m.owner, 1))
-                If Not m.recurrent Then m.status = eMeasurementStatus.finished
+                If Not m.recurrent Then m.status = eStatus.finished
             ElseIf ch.ivMeasureMode = eIVMeasureMode.both Then
                 ' In "both" mode the reverse sweep starts only after the forward sweep has
                 ' completed.
                 Await Task.Run(Sub() MeasureIV(m.owner, 0))
                 Await Task.Run(Sub() MeasureIV(m.owner, 1))
-                If Not m.recurrent Then m.status = eMeasurementStatus.finished
+                If Not m.recurrent Then m.status = eStatus.finished
             End If
         Else
             If m.measurementType = eMeasurementType.MPP Then
@@ -597,7 +597,7 @@ Module mdlMeasure
         mainVM.setIVParamList()
         ' Every non-recurrent measurement of any type ends as finished. Recurrent ones keep their
         ' current status.
-        If Not m.recurrent Then m.status = eMeasurementStatus.finished
+        If Not m.recurrent Then m.status = eStatus.finished
         flMeasuring = False
     End Sub
 

@@ -71,10 +71,9 @@ Namespace My
         End Property
 
         ''' <summary>
-        ''' Groups every Window type in the project under this class, with creation and disposal
-        ''' routed through the two methods named here.
+        ''' Holds one default instance of each Window type in the project, created and dropped
+        ''' through the two methods below.
         ''' </summary>
-        <Global.Microsoft.VisualBasic.MyGroupCollection("System.Windows.Window", "Create__Instance__", "Dispose__Instance__", "My.MyWpfExtenstionModule.Windows")> _
         <Global.System.ComponentModel.EditorBrowsableAttribute(EditorBrowsableState.Never)> _
         Friend NotInheritable Class MyWindows
 
