@@ -189,7 +189,7 @@ Partial Public Class MainWindow
             'Time study parameters are OK
             mainVM.selectedChannel.measurement.recurrent = True 'Setting the time measurement as reccurent
             SaveTimeStudyParam(mainVM.selectedChannel) 'Saving time study param
-            Me.btnStartStopPause.IsEnabled = True 'Enable btnStartStopPause in Time study config Rigon if it was disabled
+            mainVM.btnStartStopEnabled = True 'Enable btnStartStopPause in Time study config Rigon if it was disabled
         End If
     End Sub
 
@@ -198,7 +198,7 @@ Partial Public Class MainWindow
 #Region "IVsettings"
     Private Sub mnuSetMaxIVtoShow_Click(sender As Object, e As RoutedEventArgs) Handles mnuSetMaxIVtoShow.Click
         Dim dlg As New SolarCellTest_2022.wndMaxIVtoShow
-        dlg.Show()
+        dlg.ShowDialog()
         mainVM.setIVParamList()     ' Update IV param list in right panel
         mainVM.needToRedrawIV = True  'Marking IVgraph to be Redrawed in next timer tick
 
@@ -254,7 +254,8 @@ Partial Public Class MainWindow
     Private Sub lvIVscans_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles lvIVscans.SelectionChanged
         'if something is selected redraw IVcurve
         If lvIVscans.SelectedIndex > -1 Then
-            mainVM.selectedChannel.selectedIVindex = lvIVscans.SelectedIndex
+            ' The list shows only the newest scans, so each row names its own scan.
+            mainVM.selectedChannel.selectedIVindex = mainVM.selectedChannel.ivData.IndexOf(CType(lvIVscans.SelectedItem, clsIVparam).iv)
             mainVM.ivgraphNeedToredraw()
         End If
 
@@ -264,16 +265,11 @@ Partial Public Class MainWindow
         If lvIVscans.SelectedItems.Count > 0 Then
             'Items are selected and thus be saved
             Dim ivToBeSaved As New List(Of clsIVdata)
-            Dim indexOfData As Integer
 
             'Create list of data to be saved
             For i As Integer = 0 To lvIVscans.SelectedItems.Count - 1
-                ' SelectedItems follows click order, not list order, so each item is mapped back
-                ' through IndexOf. This relies on lvIVscans listing scans in the same order as
-                ' ivData; e.g. the third row maps to ivData(2).
-                indexOfData = lvIVscans.Items.IndexOf(lvIVscans.SelectedItems(i))
-                'Add data to the list
-                ivToBeSaved.Add(mainVM.selectedChannel.ivData(indexOfData))
+                ' The list shows only the newest scans, so each row's own scan is saved.
+                ivToBeSaved.Add(CType(lvIVscans.SelectedItems(i), clsIVparam).iv)
             Next
 
             'Save IV data

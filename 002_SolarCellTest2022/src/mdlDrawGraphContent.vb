@@ -63,9 +63,9 @@ Module mdlDrawGraphContent
         Try
             If mainVM.selectedChannel.ivData.Count > 0 Then
                 Dim ii As Integer = 0
-                ' Only the newest numIVtoShow curves are drawn. Example: with 12 stored and
-                ' numIVtoShow 5, i runs from 7 to 11.
-                If mainVM.selectedChannel.ivData.Count > mainVM.numIVtoShow Then ii = mainVM.selectedChannel.ivData.Count - mainVM.numIVtoShow
+                ' Only the newest maxIVtoShow curves are drawn, as the parameter list shows. Example:
+                ' with 12 stored and maxIVtoShow 5, i runs from 7 to 11.
+                If mainVM.selectedChannel.ivData.Count > mainVM.maxIVtoShow Then ii = mainVM.selectedChannel.ivData.Count - mainVM.maxIVtoShow
                 For i = ii To mainVM.selectedChannel.ivData.Count - 1
                     Dim ivCurve As New clsIVcurve
                     Dim theIVdata As clsIVdata = mainVM.selectedChannel.ivData(i)
