@@ -67,15 +67,15 @@ Public Class wndSetupTimeStudy
 
         If ch.isCustomSchedule Then
             rButCustomScheduling.IsChecked = True
-            ' This points at the channel's own list rather than a copy, so adding, removing and
-            ' clearing below edit the channel's schedule directly.
-            dateList = ch.customSchedule
-            lvCustomSchedule.ItemsSource = dateList
         Else
             ' Without a custom schedule, leftover entries on the channel are dropped when the
             ' dialog opens.
             ch.customSchedule.Clear()
         End If
+        ' This points at the channel's own list rather than a copy, so adding, removing and
+        ' clearing below edit the channel's schedule directly.
+        dateList = ch.customSchedule
+        lvCustomSchedule.ItemsSource = dateList
 
     End Sub
 
