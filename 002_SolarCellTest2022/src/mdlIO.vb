@@ -127,6 +127,14 @@ Module mdlIO
                     ivdata.FF = Val(FF)
                 End If
 
+                If line.Contains("MPP Voltage") Then
+                    ivdata.MPPV = Val(line.Substring(line.IndexOf(":") + 1))
+                End If
+
+                If line.Contains("MPP Current") Then
+                    ivdata.MPPI = Val(line.Substring(line.IndexOf(":") + 1))
+                End If
+
                 ' Header lines contain letters and fail this test, so only the voltage/current
                 ' pairs become points.
                 If isIVCdataLine(line) Then
