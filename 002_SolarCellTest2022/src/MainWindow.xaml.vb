@@ -142,16 +142,10 @@ Partial Public Class MainWindow
             If meas.recurrent Then
 
                 meas.status = eStatus.running
-                Dim chan As clsChannelVM
                 If meas.owner IsNot Nothing Then
-                    chan = meas.owner
-                    ' A simple interval is queued to run now, while a custom schedule waits for
-                    ' its next scheduled time instead of being enqueued.
-                    If chan.isSimpleInterval Then
-                        measureQueue.Enqueue(meas)
-                    ElseIf chan.isCustomSchedule Then
-                        meas.dueTime = chan.nextCustomScheduleDateTime()
-                    End If
+                    ' Both schedule modes are queued to run now; for a custom schedule the queue
+                    ' takes the next scheduled time as the due time when it measures.
+                    measureQueue.Enqueue(meas)
                 End If
             End If
         ElseIf btnStartStopPause.Header = "Stop" Then

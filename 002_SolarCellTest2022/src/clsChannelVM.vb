@@ -616,7 +616,7 @@ Public Class clsChannelVM : Inherits BaseViewModel
     Public Sub StopMPPtracking()
         ' The unit is activated first so that setToVFIX goes to this channel's unit on the shared
         ' SMU.
-        SMU.Item(SMUindex).ActivateUnit(ActiveUnitIndex)
+        If isDemo = False Then SMU.Item(SMUindex).ActivateUnit(ActiveUnitIndex)
         SMU.Item(SMUindex).setToVFIX()
     End Sub
 

@@ -412,9 +412,9 @@ Public Class clsMainVM
 
     Public Sub setBtnStartStopPausedText()
 
-        ' Finished is handled like none, so a finished channel shows Start again; statuses other
-        ' than these four leave the button as it is.
-        If selectedChannel.measurement.status = eStatus.none Or selectedChannel.measurement.status = eStatus.finished Then
+        ' Finished and -1 (set up, not started) are handled like none, so such a channel shows
+        ' Start; other statuses leave the button as it is.
+        If selectedChannel.measurement.status = eStatus.none Or selectedChannel.measurement.status = eStatus.finished Or selectedChannel.measurement.status = -1 Then
             btnStartStopPausedText = "Start"
             btnStartStopPausedBackground = Brushes.Green
             canChangeMeasurementType = True

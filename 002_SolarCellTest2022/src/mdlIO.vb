@@ -267,7 +267,7 @@ Module mdlIO
 
             ' The line order here is the file format. ReadTimeStudyParamFromFile reads the values
             ' back by position, so a new field must go at the same place in both.
-            sw.WriteLine(ch.chIndex)
+            sw.WriteLine(mainVM.channels.IndexOf(ch))
 
             '--Area ( cm^2)
             sw.WriteLine(ch.area)
@@ -422,11 +422,6 @@ Module mdlIO
                 .maxVmpp = Val(s)
 
 
-                '--make it the selected channel
-                mainVM.selectedChannel = ch
-
-                mainVM.btnStartStopEnabled = True
-
 
                 '--load the iv data from the folder
                 Try
@@ -454,6 +449,11 @@ Module mdlIO
                 Catch ex As Exception
                     System.Windows.Forms.MessageBox.Show(ex.Message & vbNewLine & ex.StackTrace)
                 End Try
+
+                '--make it the selected channel, as its channel button does, once its scans are loaded
+                .setBtnCHselectText()
+
+                mainVM.btnStartStopEnabled = True
 
             End With
 

@@ -90,7 +90,7 @@ Module mdlMeasureQueue
                     End If
 
                     'If it is - then the item is still in a state to be measured then put it on the measurement queue
-                    If m.status = 1 Then
+                    If m.status = 1 AndAlso Not measureQueue.Contains(m) Then
                         measureQueue.Enqueue(m)
                     End If
 
