@@ -16,7 +16,13 @@ Public Class clsAxis
         applyScale(0, 1)
     End Sub
 
+    ''' <summary>
+    ''' A range that is not a finite number above 0, such as that of an empty curve, leaves the
+    ''' scale as it is and is not remembered.
+    ''' </summary>
     Public Sub SetScale(min As Double, max As Double)
+        Dim range As Double = max - min
+        If Not range > 0 Or Double.IsInfinity(range) Then Exit Sub
         previousScales.Push({MinVal, MaxVal})
         applyScale(min, max)
     End Sub
@@ -33,14 +39,13 @@ Public Class clsAxis
 
     ''' <summary>
     ''' Ticks fall on a round step, 1, 2 or 5 times a power of ten, that gives about six across the
-    ''' range; 0 to 1 gives 0, 0.2, ... 1. An empty, inverted or endless range gets no ticks.
+    ''' range; 0 to 1 gives 0, 0.2, ... 1.
     ''' </summary>
     Private Sub applyScale(min As Double, max As Double)
         MinVal = min
         MaxVal = max
         TickVal.Clear()
         Dim range As Double = max - min
-        If Not range > 0 Or Double.IsInfinity(range) Then Exit Sub
         Dim power As Double = Math.Floor(Math.Log10(range / 5))
         Dim stepSize As Double = 10 ^ power
         Dim mantissa As Double = range / 5 / stepSize
