@@ -431,8 +431,21 @@ Public Class clsMainVM
     End Sub
 
 
+    ''' <summary>
+    ''' The temperature/humidity sensor belongs to an 8-channel SMU: while one of its channels has a
+    ''' time study (set up, running or paused) that measures it, the other channels of that SMU
+    ''' lose the option. Channels of other SMUs keep what populateChannelBtn set.
+    ''' </summary>
     Public Sub checkIfTempHumChannelsNeedsToBeBlocked()
-
+        For Each ch As clsChannelVM In channels
+            If mdlDeclarations.SMU(ch.SMUindex).info.IDN <> instrumentIDNs.SMU8C Then Continue For
+            Dim blocked As Boolean = False
+            For Each other As clsChannelVM In channels
+                If other IsNot ch And other.SMUindex = ch.SMUindex And other.measurement.status <> eStatus.none And other.measureTempHumAfterIV Then blocked = True
+            Next
+            ch.canMeasureTempHum = Not blocked
+            If blocked Then ch.measureTempHumAfterIV = False
+        Next
     End Sub
 
 
