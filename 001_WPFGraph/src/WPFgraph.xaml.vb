@@ -165,7 +165,7 @@ Partial Public Class WPFgraph
     Private Function Xr(ByVal x As Double) As Double
         'inverse of Xs
         Xr = xAxis.MinVal + ((x + 1) * (xAxis.MaxVal - xAxis.MinVal)) / _
-            graphCanvas.ActualWidth
+            (graphCanvas.ActualWidth + 1)
     End Function
     Private Function Ys(ByVal y As Double) As Double
         ' MinVal maps to ActualHeight and MaxVal to -1. Example: height 200, range 0 to 100, y =
