@@ -287,6 +287,8 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub btnExit_Click(sender As Object, e As RoutedEventArgs) Handles btnExit.Click
+        ' Closing first runs MainWindow_Closing, which returns the SMUs to local control.
+        Me.Close()
         End
     End Sub
 

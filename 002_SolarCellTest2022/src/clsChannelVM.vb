@@ -294,7 +294,8 @@ Public Class clsChannelVM : Inherits BaseViewModel
         Set(ByVal value As clsMeasurement)
             SetProperty(_measurement, value)
             _measureTempHumAfterIV = False
-            _measurement = New clsMeasurement With {.owner = Me, .measurementType = eMeasurementType.IV}
+            ' The queue reaches this channel through owner, so an assigned measurement is owned by Me.
+            _measurement.owner = Me
         End Set
     End Property
 

@@ -1,6 +1,6 @@
 Public Class clsInstrumentInfo
     Public Property COM As String
-    Public Property IDN As Integer
+    Public Property IDN As Long
     ''' <summary>
     ''' Display name for the identity number read from the instrument. Any number not listed,
     ''' including the default zero, shows as "?".

@@ -176,13 +176,13 @@ Public Class clsMainVM
     Private _measurementTypeIndex As Integer
 
     ''' <summary>
-    ''' Reads the selected channel's value, not _measurementTypeIndex; with no channels, or an index
-    ''' at or beyond Count, it falls through and returns 0, the Integer default.
+    ''' Reads the selected channel's value, not _measurementTypeIndex; with no channels, no selected
+    ''' channel, or an index at or beyond Count, it falls through and returns 0, the Integer default.
     ''' </summary>
     Public Property measurementTypeIndex As Integer
         Get
             If channels.Count > 0 Then
-                If channels.Count > selectedChannelIndex Then
+                If channels.Count > selectedChannelIndex And selectedChannelIndex >= 0 Then
                     Return channels(selectedChannelIndex).measurementTypeIndex
                 Else
 

@@ -104,7 +104,7 @@ Public Class clsSMU
             If v >= 0.3 Then cur -= 60 * (v - 0.3) ^ 2
             Return New Point(v, cur)
         End If
-
+        Return getVoltageCurrent()
     End Function
     Public Function getVoltageCurrent() As Point
         'For USB

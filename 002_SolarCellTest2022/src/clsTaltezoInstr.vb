@@ -19,16 +19,18 @@ Public Class clsTaltezoInstr
     Public feMsgReceived As Boolean = True
     Public flWorking As Boolean = True
     Public pIndex As Integer
-    Public IDN As Integer
+    Public IDN As Long
 
 
     ''' <summary>
     ''' Opens the port at 9600 baud, 8 data bits, no parity, one stop bit. Any failure returns False
-    ''' and the exception is discarded.
+    ''' and the exception is discarded. A port opened before is closed first, so it raises no more
+    ''' events and its name can be opened again.
     ''' </summary>
     Public Function connectTo(portName As String) As Boolean
 
         Try
+            serPort.Close()
             serPort = New IO.Ports.SerialPort
             With serPort
                 .Close()
@@ -121,8 +123,8 @@ Public Class clsTaltezoInstr
 
                 If commandByte = &H10 Then 'the validation byte of a GetIDN message is "10"
                     ' Each byte becomes decimal text, zero-padded below 10, and the joined text
-                    ' converts to Integer: bytes 1,0,0,9 give 1000009. Bytes above 99 add three
-                    ' digits, and four bytes of 255 overflow Integer.
+                    ' converts to Long: bytes 1,0,0,9 give 1000009. Bytes above 99 add three
+                    ' digits, so four bytes of 255 give 255255255255.
                     IDN = singleByteTostring(Inbuffer(3)) & singleByteTostring(Inbuffer(4)) & singleByteTostring(Inbuffer(5)) & singleByteTostring(Inbuffer(6))
                 End If
 

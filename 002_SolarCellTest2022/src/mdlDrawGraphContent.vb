@@ -185,8 +185,9 @@ Module mdlDrawGraphContent
     ''' <returns></returns>
     Private Function getIVcurveFrom(ch As clsChannelVM, ivIndex As Integer) As clsIVcurve
         Dim ivCurve As New clsIVcurve
-        ' An index at or past the end of ivData returns an empty curve.
-        If ch.ivData.Count > ivIndex Then
+        ' An index below 0, as with no curve selected, or at or past the end of ivData returns an
+        ' empty curve.
+        If ivIndex >= 0 And ch.ivData.Count > ivIndex Then
             Dim theIVdata As clsIVdata = ch.ivData(ivIndex)
             Select Case ch.ivDispOptionIndex
                 Case 0  ' Current
@@ -267,7 +268,11 @@ Module mdlDrawGraphContent
                     .yAxis.SetScale(0, 1)
                 Case 6
                     .yAxis.Title = "MPP I (mA)"
-                    .yAxis.SetScale(-1, 25)
+                    If mainVM.signConventionIndex = 0 Then
+                        .yAxis.SetScale(-1, 25)
+                    ElseIf mainVM.signConventionIndex = 1 Then
+                        .yAxis.SetScale(-25, 1)
+                    End If
                 Case 7
                     .yAxis.Title = "MPP Pow. (mW)"
                     .yAxis.SetScale(-1, 25)

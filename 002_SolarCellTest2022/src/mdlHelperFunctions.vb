@@ -12,9 +12,10 @@ Module mdlHelperFunctions
     ''' <param name="txtBlck">The tetblock control to be measured</param>
     ''' <returns>Estimated size of the rendered text</returns>
     Public Function MeasureString(txtBlck As System.Windows.Controls.TextBlock) As Size
-        ' No MaxTextWidth is set, so text is measured on unbroken lines and only explicit line
-        ' breaks add height. pixelsPerDip is fixed at 1.
+        ' Text that wraps within a set width is measured at that width; otherwise it is measured
+        ' on unbroken lines and only explicit line breaks add height. pixelsPerDip is fixed at 1.
         Dim ftx As New FormattedText(txtBlck.Text, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface(txtBlck.FontFamily, txtBlck.FontStyle, txtBlck.FontWeight, txtBlck.FontStretch), txtBlck.FontSize, Brushes.Black, New NumberSubstitution(), 1)
+        If txtBlck.TextWrapping <> TextWrapping.NoWrap And txtBlck.Width > 0 Then ftx.MaxTextWidth = txtBlck.Width
         Return New Size(ftx.Width, ftx.Height)
     End Function
 
@@ -115,9 +116,8 @@ Module mdlHelperFunctions
                     End If
 
                     Try   'calculate MPPV and MPPI
-                        ' The parabola needs a neighbour on each side, and this condition also
-                        ' excludes index 1 and the third-last point.
-                        If mppIndex > 1 And mppIndex < ivData.dataPoints.Count - 2 Then
+                        ' The parabola needs a neighbour on each side.
+                        If mppIndex > 0 And mppIndex < ivData.dataPoints.Count - 1 Then
                             pt1 = New Point(ivData.dataPoints(mppIndex - 1).X, -ivData.dataPoints(mppIndex - 1).X * ivData.dataPoints(mppIndex - 1).Y)
                             pt2 = New Point(ivData.dataPoints(mppIndex).X, -ivData.dataPoints(mppIndex).X * ivData.dataPoints(mppIndex).Y)
                             Dim pt3 As New Point(ivData.dataPoints(mppIndex + 1).X, -ivData.dataPoints(mppIndex + 1).X * ivData.dataPoints(mppIndex + 1).Y)

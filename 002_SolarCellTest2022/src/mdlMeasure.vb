@@ -45,7 +45,7 @@ Module mdlMeasure
             End If
 
             'timestudy measurement type index for mpptracking
-            If ch.timeStudyMeasurementTypeIndex = 1 And ch.ivData.Count >= 0 Then
+            If ch.timeStudyMeasurementTypeIndex = 1 And ch.ivData.Count > 0 Then
                 'measure mpp tracking
                 ch.measurement.measurementType = eMeasurementType.MPP
                 If isDemo = False Then SMU(ch.SMUindex).setVoltage(ch.ivData(ch.ivData.Count - 1).MPPV)
@@ -474,7 +474,7 @@ Module mdlMeasure
                 p = SMU(0).getVoltageCurrent()
                 ' Maps (I + HumFactory)/1000 linearly so that 0.004 gives 0 % and 0.020 gives 100
                 ' %. For example, a sum of 12 gives 50 %.
-                hum = Math.Abs(100 * ((p.Y + mainVM.HumFactory) / 1000 - 0.004) / 0.016)
+                hum = 100 * ((p.Y + mainVM.HumFactory) / 1000 - 0.004) / 0.016
 
 
                 If hum < 0 Then hum = 0
@@ -508,13 +508,11 @@ Module mdlMeasure
                 chCalcell.cpga = 0
                 '2. set pga 0 0
                 SMU(chCalcell.SMUindex).setVPGA(0)
-                ' This resets the measured channel's current range, not the cal cell's. The
-                ' restore after lamp power therefore applies current range 0.
-                ch.currentRangeIndex = 0
+                chCalcell.currentRangeIndex = 0
                 SMU(chCalcell.SMUindex).setCPGA(0)
                 SMU(chCalcell.SMUindex).setVoltage(0)
                 Thread.Sleep(100)
-                Dim p As Point = SMU(chCalcell.SMUindex).getVoltageCurrentLampPow(ch)
+                Dim p As Point = SMU(chCalcell.SMUindex).getVoltageCurrentLampPow(chCalcell)
                 Dim curLampPower As Double = p.Y
                 Debug.Print("lamppow " & ch.CalCellChannelIndex & vbTab & curLampPower)
                 ' Irradiance is 1000 · current / calcellValue, floored by Int. For example, 0.0195

@@ -52,7 +52,8 @@ Public Class wndConnection
 
         Dim manObjSearch As New ManagementObjectSearcher("SELECT * FROM Win32_SerialPort")
 
-        For Each manObj As ManagementObject In manObjSearch.Get()
+        Dim ports As ManagementObjectCollection = manObjSearch.Get()
+        For Each manObj As ManagementObject In ports
 
             If manObj.Properties("Description").Value.ToString.Contains("Silicon Labs CP210") Then
 
@@ -69,10 +70,6 @@ Public Class wndConnection
                         Do While dev.flBusy
                         Loop
 
-                        ' The port is released here because the clsSMU built later opens the same
-                        ' COM name again.
-                        dev.serPort.Close()
-
                         instrInfo = New clsInstrumentInfo With {
                         .IDN = dev.IDN,
                         .COM = DeviceID
@@ -84,13 +81,18 @@ Public Class wndConnection
 
                 Catch exc As Exception
                     MessageBox.Show(exc.Message)
+                Finally
+                    ' The port is released here, also after an error, because the clsSMU built
+                    ' later opens the same COM name again.
+                    dev.serPort.Close()
                 End Try
 
             End If
 
         Next
 
-        manObjSearch = Nothing
+        ports.Dispose()
+        manObjSearch.Dispose()
         Thread.Sleep(100)
 
     End Sub

@@ -41,10 +41,12 @@ Public Class wndSetupTimeStudy
         'check if folder is defined
         If ch.dataFolder <> "" Then
             lblDataFolder.ToolTip = ch.dataFolder
-            If mdlHelperFunctions.MeasureString(New Controls.TextBlock() With {.Text = ch.dataFolder}).Width > lblDataFolder.ActualWidth Then
+            If mdlHelperFunctions.MeasureString(New Controls.TextBlock() With {.Text = ch.dataFolder}).Width > lblDataFolder.ActualWidth _
+                AndAlso ch.dataFolder.IndexOf("\", 5) > -1 Then
                 Dim s As String = ch.dataFolder
                 ' Keeps the text up to the first "\" at or after index 5 and the last segment,
-                ' e.g. "C:\Data\Solar\Run1" becomes "C:\Data...\Run1".
+                ' e.g. "C:\Data\Solar\Run1" becomes "C:\Data...\Run1". Without such a "\" the
+                ' whole folder is shown.
                 lblDataFolder.Content = s.Substring(0, s.IndexOf("\", 5)) & "..." & s.Substring(s.LastIndexOf("\"))
             Else
                 lblDataFolder.Content = ch.dataFolder
@@ -86,7 +88,8 @@ Public Class wndSetupTimeStudy
         If result = True Then
             mainVM.selectedChannel.dataFolder = dialog.SelectedPath
             lblDataFolder.ToolTip = dialog.SelectedPath
-            If mdlHelperFunctions.MeasureString(New Controls.TextBlock() With {.Text = dialog.SelectedPath}).Width > lblDataFolder.ActualWidth Then
+            If mdlHelperFunctions.MeasureString(New Controls.TextBlock() With {.Text = dialog.SelectedPath}).Width > lblDataFolder.ActualWidth _
+                AndAlso dialog.SelectedPath.IndexOf("\", 5) > -1 Then
                 Dim s As String = dialog.SelectedPath
                 lblDataFolder.Content = s.Substring(0, s.IndexOf("\", 5)) & "..." & s.Substring(s.LastIndexOf("\"))
             Else
