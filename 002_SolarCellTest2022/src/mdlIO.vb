@@ -6,11 +6,12 @@ Module mdlIO
 
     Public Sub saveIVscan(ByVal channel As clsChannelVM, ByVal iv As clsIVdata, ByVal filename As String)
 
-        ' Any error is swallowed, so the caller gets no sign that the file was not written.
+        ' Any error is shown to the user, and the file is released.
+        Dim sw As StreamWriter = Nothing
         Try
 
             '-- write the ivdata to filename
-            Dim sw As New StreamWriter(filename)
+            sw = New StreamWriter(filename)
 
             sw.WriteLine("[General information]")
             sw.WriteLine("Created Date: " & Now)
@@ -63,7 +64,9 @@ Module mdlIO
             sw.Dispose()
 
         Catch ex As Exception
-
+            System.Windows.Forms.MessageBox.Show(ex.Message)
+        Finally
+            If sw IsNot Nothing Then sw.Dispose()
         End Try
 
     End Sub
@@ -71,12 +74,13 @@ Module mdlIO
     Public Function OpenIVFromfile(ByVal fileName As String, ByRef channelIndex As Integer,
                                    ByRef area As Single, ByRef lampPow As Single) As clsIVdata
         Dim ivdata1 As clsIVdata = Nothing
+        Dim sw As StreamReader = Nothing
 
         Try
 
             Dim ivdata As New clsIVdata
 
-            Dim sw As New StreamReader(fileName)
+            sw = New StreamReader(fileName)
 
             While Not sw.EndOfStream
 
@@ -157,6 +161,8 @@ Module mdlIO
 
         Catch ex As Exception
 
+        Finally
+            If sw IsNot Nothing Then sw.Dispose()
         End Try
 
         Return ivdata1
@@ -177,13 +183,15 @@ Module mdlIO
             scanDirText = "Reverse"
         End If
 
+        Dim sw1 As StreamWriter = Nothing
+        Dim sw As StreamWriter = Nothing
         Try
             ' The header row is written only when the file is first created; later scans append
             ' one row each.
             If Not File.Exists(filename) Then
-                Dim sw1 As New StreamWriter(filename)
+                sw1 = New StreamWriter(filename)
                 sw1.WriteLine("Time Elapsed (min)" & vbTab & "PCE (%)" & vbTab & "Voc (V)" _
-                              & vbTab & "Isc (A)" _
+                              & vbTab & "Isc (mA)" _
                       & vbTab & "FF(%)" _
                               & vbTab & "MPP Voltage (V)" & vbTab & "MPP Current (mA)" & vbTab & "Forward/Reverse")
 
@@ -201,7 +209,7 @@ Module mdlIO
                 Exit Sub
             End If
 
-            Dim sw As New StreamWriter(filename, True)
+            sw = New StreamWriter(filename, True)
 
             'each iv reading appends into the same file
             sw.WriteLine(stateText & vbTab & iv.PCE.ToString("f3") _
@@ -215,7 +223,10 @@ Module mdlIO
             sw.Dispose()
 
         Catch ex As Exception
-
+            System.Windows.Forms.MessageBox.Show(ex.Message)
+        Finally
+            If sw1 IsNot Nothing Then sw1.Dispose()
+            If sw IsNot Nothing Then sw.Dispose()
         End Try
 
 
@@ -257,12 +268,13 @@ Module mdlIO
 
     Public Sub SaveTimeStudyParam(ByVal ch As clsChannelVM)
         Dim filename As String = ch.dataFolder & "\" & "TimeStudyParm.txt"
+        Dim sw As StreamWriter = Nothing
 
         Try
 
             '--write the data so that when user wants to continue experiment to which can start from zero time
             ' and continue to write data starting from current time not from last saved time.
-            Dim sw As New StreamWriter(filename, False)
+            sw = New StreamWriter(filename, False)
 
 
             ' The line order here is the file format. ReadTimeStudyParamFromFile reads the values
@@ -322,13 +334,16 @@ Module mdlIO
             sw.Dispose()
 
         Catch ex As Exception
-
+            System.Windows.Forms.MessageBox.Show(ex.Message)
+        Finally
+            If sw IsNot Nothing Then sw.Dispose()
         End Try
     End Sub
 
     Public Sub ReadTimeStudyParamFromFile(filename As String)
+        Dim sr As StreamReader = Nothing
         Try
-            Dim sr As New StreamReader(filename)
+            sr = New StreamReader(filename)
 
             ' The first line is the zero-based channel index. An index outside mainVM.channels
             ' throws and is reported by the outer handler.
@@ -464,6 +479,9 @@ Module mdlIO
 
         Catch ex As Exception
             System.Windows.Forms.MessageBox.Show(ex.Message)
+        Finally
+            ' Also reached by the early Exit Sub above, so the file is always released.
+            If sr IsNot Nothing Then sr.Dispose()
         End Try
 
     End Sub
