@@ -15,7 +15,9 @@ Public Class clsTaltezoInstr
     Public commandByte As Byte
     Public flMoveFinished As Boolean = True
     Dim sw As New Stopwatch()
-    Dim timeoutTimer As New DispatcherTimer() With {.Interval = New TimeSpan(0, 0, 0, 0, 50)}
+    ' The timer runs on the application's dispatcher, so it also ticks for an instrument made on a
+    ' worker thread, as the startup search does.
+    Dim timeoutTimer As New DispatcherTimer(DispatcherPriority.Normal, Application.Current.Dispatcher) With {.Interval = New TimeSpan(0, 0, 0, 0, 50)}
     Public feMsgReceived As Boolean = True
     Public flWorking As Boolean = True
     Public pIndex As Integer
@@ -163,6 +165,8 @@ Public Class clsTaltezoInstr
 
     Public Sub GetIDN()
 
+        ' A port that does not answer keeps 0, not the number of a port probed before.
+        IDN = 0
         msgBytes = {&H66, &H10, 0, 0, 0, &H34}
         sendMsg(msgBytes)
 
