@@ -530,7 +530,7 @@ Public Class clsChannelVM : Inherits BaseViewModel
         Set(ByVal value As Boolean)
             SetProperty(_notifyUser, value)
             ' Mirrored into measurement. With this set, the queue moves an overdue item from
-            ' status 1 to 2 instead of queueing it.
+            ' running to paused instead of queueing it.
             measurement.notifyUser = value
         End Set
     End Property
@@ -552,8 +552,8 @@ Public Class clsChannelVM : Inherits BaseViewModel
 
     ''' <summary>
     ''' Consumes the schedule: each call removes and returns the head, so entries must be stored in
-    ''' the order they are to run. When the list is empty it marks the measurement complete (status
-    ''' 0) and returns Now.
+    ''' the order they are to run. When the list is empty it marks the measurement finished and
+    ''' returns Now.
     ''' </summary>
     Public Function nextCustomScheduleDateTime() As Date
 
@@ -562,7 +562,7 @@ Public Class clsChannelVM : Inherits BaseViewModel
             customSchedule.RemoveAt(0)
             Return nextdt
         Else
-            measurement.status = 0
+            measurement.status = eStatus.finished
             Return Now
         End If
 

@@ -8,15 +8,15 @@ Public Class clsInstrumentInfo
     ReadOnly Property instrType As String
         Get
             Select Case IDN
-                Case 1000009
+                Case instrumentIDNs.SMU1C
                     Return "1CH SMU"
-                Case 1000010
+                Case instrumentIDNs.SMU8C
                     Return "8CH SMU"
-                Case 1000011
+                Case instrumentIDNs.SMU2x8C
                     Return "2x8CH SMU"
-                Case 1000012
+                Case instrumentIDNs.SMU3x8C
                     Return "3x8CH SMU"
-                Case 1000013
+                Case instrumentIDNs.SMU4x8C
                     Return "4x8CH SMU"
                 Case Else
                     Return "?"

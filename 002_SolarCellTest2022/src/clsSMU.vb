@@ -291,7 +291,7 @@ Public Class clsSMU
         If isDemo Then
         Else
             ' 31 and 16 are the same mode codes setMode sends for MPPT and VFIX.
-            Dim msg() As Byte = {102, 045, 0, 31, 0, 52}
+            Dim msg() As Byte = {102, 45, 0, 31, 0, 52}
             sendMsg(msg)
             Do While flBusy
             Loop
@@ -301,7 +301,7 @@ Public Class clsSMU
         'For USB
         If isDemo Then
         Else
-            Dim msg() As Byte = {102, 045, 0, 16, 0, 52}
+            Dim msg() As Byte = {102, 45, 0, 16, 0, 52}
             sendMsg(msg)
             Do While flBusy
             Loop
@@ -664,9 +664,9 @@ Public Class clsSMU
     End Sub
 
     Public Sub setIVlist(ch As clsChannelVM)
-        ' Only a unit whose IDN is 1000010 gets results, and only the channel's last IV record is
+        ' Only an 8-channel unit gets results, and only the channel's last IV record is
         ' sent.
-        If SMU(ch.SMUindex).info.IDN = 1000010 And ch.ivData.Count > 0 Then
+        If SMU(ch.SMUindex).info.IDN = instrumentIDNs.SMU8C And ch.ivData.Count > 0 Then
 
             Dim dat As clsIVdata = ch.ivData(ch.ivData.Count - 1)
 

@@ -35,7 +35,7 @@ Module mdlMeasureQueue
                                    ' One-shot measurements run once and are then marked complete.
                                    If Not m.recurrent Then
                                        measure(m)
-                                       m.status = 0    'set to complete for non-recurrent types
+                                       m.status = eStatus.finished    'set to complete for non-recurrent types
                                    Else   'set the measurement to progress
 
                                        'if this measurement is for an IV channel - set its next time to try and to progress
@@ -47,17 +47,17 @@ Module mdlMeasureQueue
                                                ' interval. For example, intervalTime 1.5 makes the
                                                ' item due 90 s later.
                                                m.dueTime = Now.AddSeconds(m.intervalTime * 60)
-                                               m.status = 1
+                                               m.status = eStatus.running
                                            ElseIf chvm.isCustomSchedule Then
                                                If chvm.customSchedule.Count > 0 Then
                                                    ' This pops the entry from the channel's schedule,
                                                    ' so each scheduled time is used once.
                                                    m.dueTime = chvm.nextCustomScheduleDateTime
-                                                   m.status = 1
+                                                   m.status = eStatus.running
                                                Else    'this should never happen - but if so, lets mark the measurement as completed
                                                    ' An empty schedule ends the study: the item is
                                                    ' marked complete and the button reverts to Start.
-                                                   m.status = 0
+                                                   m.status = eStatus.finished
                                                    mainVM.btnStartStopPausedText = "Start"
                                                End If
                                            End If
@@ -82,15 +82,15 @@ Module mdlMeasureQueue
                 'is this measurement overdue
                 If (Now - m.dueTime).TotalMilliseconds > 0 Then
 
-                    ' Status codes used here: 0 complete, 1 active, 2 user notified. An item moved
-                    ' to 2 fails the status = 1 test below and is not queued.
-                    If m.notifyUser And m.status = 1 Then
-                        m.status = 2
+                    ' An item moved to paused, for the user to be notified, fails the running test
+                    ' below and is not queued.
+                    If m.notifyUser And m.status = eStatus.running Then
+                        m.status = eStatus.paused
                         mainVM.updateChannelParamList()
                     End If
 
                     'If it is - then the item is still in a state to be measured then put it on the measurement queue
-                    If m.status = 1 AndAlso Not measureQueue.Contains(m) Then
+                    If m.status = eStatus.running AndAlso Not measureQueue.Contains(m) Then
                         measureQueue.Enqueue(m)
                     End If
 

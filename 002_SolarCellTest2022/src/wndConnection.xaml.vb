@@ -194,7 +194,7 @@ Public Class wndConnection
                     SMU(SMU.Count - 1).ActivateUnit(0)
                     SMU(SMU.Count - 1).getUIDN()
 
-                    If instrInfo.IDN = 1000010 Then
+                    If instrInfo.IDN = instrumentIDNs.SMU8C Then
                         SMU(SMU.Count - 1).is8CHsmu = True
                         ' SMU.Count is the unit's 1-based position in the list.
                         SMU(SMU.Count - 1).setSMUcolor(SMU.Count)
@@ -233,7 +233,7 @@ Public Class wndConnection
                                   End Function)
             End If
 
-            If instrumentList.Count = 1 And SMU(0).IDN = 1000009 Then
+            If instrumentList.Count = 1 And SMU(0).IDN = instrumentIDNs.SMU1C Then
                 SMU(0).ActivateUnit(0)
                 ' Units 1 to 16 that accept activation are recorded in activeLoadList.
                 For i = 1 To 16

@@ -15,7 +15,7 @@ Public Class wndSetupTimeStudy
         Title = "Time Study Setup for Channel " & mainVM.selectedChannel.btnCHcontent
         Dim ch As clsChannelVM = mainVM.selectedChannel
 
-        If ch.measurement.status = 1 Then ' = running, = 0 ready, = -1 not ready, = 2 measurement completed, 3=IV measurement finished but not yet processes (pressed stop) , 4= single IV measurement ready 
+        If ch.measurement.status = eStatus.running Then ' besides the eStatus codes, -1 = not ready (set up, not started)
             btnOK.IsEnabled = False
         Else
             btnOK.IsEnabled = True
@@ -27,9 +27,9 @@ Public Class wndSetupTimeStudy
         For i = 0 To mainVM.channels.Count - 1
             Dim newItem As New ComboBoxItem
             newItem.Content = mainVM.channels(i).channelName
-            ' Only channels with status 0 (ready) can be picked as calibration cell channel. Items
+            ' Only channels with status none (ready) can be picked as calibration cell channel. Items
             ' are added in channel order, so a combo index matches mainVM.channels.
-            If mainVM.channels(i).measurement.status = 0 Then
+            If mainVM.channels(i).measurement.status = eStatus.none Then
                 newItem.IsEnabled = True
             Else
                 newItem.IsEnabled = False
