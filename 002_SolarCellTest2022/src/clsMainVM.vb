@@ -461,7 +461,6 @@ Public Class clsMainVM
                 ivGraph.DrawPolyLineWithCircles(ivs(i).pts, ivs(i).lineBrush, 1, 3)
             Next
         End If
-        ivs = Nothing
     End Sub
 
     ''' <summary>

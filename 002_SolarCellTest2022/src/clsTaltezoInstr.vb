@@ -76,8 +76,7 @@ Public Class clsTaltezoInstr
             Next
             cksum = 2 ^ 16 - cksum
             Dim tempBuf As Byte() = BitConverter.GetBytes(cksum)
-            Dim a = tempBuf(0)
-            msg(4) = a
+            msg(4) = tempBuf(0)
             commandByte = msg(1)
             If serPort.IsOpen = False Then serPort.Open()
             serPort.Write(msg, 0, 6)
@@ -93,7 +92,6 @@ Public Class clsTaltezoInstr
 
     Sub receiveMsg()
 
-        Dim bytesAvailable As Integer = 0
         Dim buffer(9) As Byte
         Dim count As Integer = 0
         count = serPort.Read(buffer, 0, 10)

@@ -43,12 +43,9 @@ Public Class wndConnection
     ''' </summary>
     Public Sub GetInstruments()
 
-        Dim IDN As String
         Dim DeviceID As String
         Dim dev As clsTaltezoInstr = New clsTaltezoInstr
         Dim instrInfo As clsInstrumentInfo
-
-        Dim foundIDN As String = ""
 
         Dim manObjSearch As New ManagementObjectSearcher("SELECT * FROM Win32_SerialPort")
 
@@ -179,7 +176,6 @@ Public Class wndConnection
         If instrumentList.Count > 0 Then
 
             Dim instrInfo As clsInstrumentInfo
-            Dim thisSMU As clsSMU
 
             For i = 0 To instrumentList.Count - 1
                 instrInfo = instrumentList(i)
