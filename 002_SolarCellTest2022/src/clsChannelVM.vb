@@ -322,13 +322,13 @@ Public Class clsChannelVM : Inherits BaseViewModel
         End Set
     End Property
 
-    Private _measTempHumISOS3 As Boolean = False
+    Private _measureTempHumISOS As Boolean = False
     Public Property measureTempHumISOS As Boolean
         Get
-            Return _measTempHumISOS3
+            Return _measureTempHumISOS
         End Get
         Set(ByVal value As Boolean)
-            SetProperty(_measTempHumISOS3, value)
+            SetProperty(_measureTempHumISOS, value)
         End Set
     End Property
 

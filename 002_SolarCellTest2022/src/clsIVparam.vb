@@ -16,7 +16,7 @@ Public Class clsIVparam
     ''' </summary>
     Public Sub loadFrom(iv As clsIVdata)
         With iv
-            _owner = iv.owner
+            _Owner = iv.owner
             _iv = iv
 
             If .PCE <> 0 Then _PCE = iv.PCE.ToString("f3")
@@ -25,8 +25,8 @@ Public Class clsIVparam
             If .Jsc <> 0 Then _Jsc = iv.Jsc.ToString("f4")
             ' Example: FF 0.7834 gives "0.78".
             If .FF <> 0 Then _FF = iv.FF.ToString("f2")
-            If .MPPV <> 0 Then _mppv = iv.MPPV.ToString("f4")
-            If .MPPI <> 0 Then _mppi = iv.MPPI.ToString("f4")
+            If .MPPV <> 0 Then _MPPV = iv.MPPV.ToString("f4")
+            If .MPPI <> 0 Then _MPPI = iv.MPPI.ToString("f4")
 
             _timeStamp = iv.timeStamp
 

@@ -74,17 +74,17 @@ Module mdlIO
     Public Function OpenIVFromfile(ByVal fileName As String, ByRef channelIndex As Integer,
                                    ByRef area As Single, ByRef lampPow As Single) As clsIVdata
         Dim ivdata1 As clsIVdata = Nothing
-        Dim sw As StreamReader = Nothing
+        Dim sr As StreamReader = Nothing
 
         Try
 
             Dim ivdata As New clsIVdata
 
-            sw = New StreamReader(fileName)
+            sr = New StreamReader(fileName)
 
-            While Not sw.EndOfStream
+            While Not sr.EndOfStream
 
-                Dim line As String = sw.ReadLine()
+                Dim line As String = sr.ReadLine()
 
                 If line.Contains("Created Date") Then
                     ' Only the first colon is taken as the separator, so the time part of the date
@@ -152,8 +152,8 @@ Module mdlIO
 
             End While
 
-            sw.Close()
-            sw.Dispose()
+            sr.Close()
+            sr.Dispose()
 
             ' The result is set only after the whole file is read. On any error the function
             ' returns Nothing and nothing partly read is returned.
@@ -162,7 +162,7 @@ Module mdlIO
         Catch ex As Exception
 
         Finally
-            If sw IsNot Nothing Then sw.Dispose()
+            If sr IsNot Nothing Then sr.Dispose()
         End Try
 
         Return ivdata1
@@ -174,7 +174,7 @@ Module mdlIO
         Dim filename As String = channel.dataFolder & "\" & "Summary.txt"
 
         '--elapsed time of the study as text
-        Dim stateText As String = channel.elapsedTimeStudyMinutes.ToString("f2")
+        Dim elapsedTimeText As String = channel.elapsedTimeStudyMinutes.ToString("f2")
 
         '--convert scan direction to text
         Dim scanDirText As String = "Forward"
@@ -196,7 +196,7 @@ Module mdlIO
                               & vbTab & "MPP Voltage (V)" & vbTab & "MPP Current (mA)" & vbTab & "Forward/Reverse")
 
                 '--write the data
-                sw1.WriteLine(stateText & vbTab & iv.PCE.ToString("f3") _
+                sw1.WriteLine(elapsedTimeText & vbTab & iv.PCE.ToString("f3") _
                               & vbTab & iv.Voc.ToString("f3") & vbTab & iv.Isc.ToString("f3") _
                               & vbTab & iv.FF.ToString("f3") _
                               & vbTab & iv.MPPV.ToString("f3") & vbTab & iv.MPPI.ToString("f3") & vbTab & scanDirText)
@@ -212,7 +212,7 @@ Module mdlIO
             sw = New StreamWriter(filename, True)
 
             'each iv reading appends into the same file
-            sw.WriteLine(stateText & vbTab & iv.PCE.ToString("f3") _
+            sw.WriteLine(elapsedTimeText & vbTab & iv.PCE.ToString("f3") _
                          & vbTab & iv.Voc.ToString("f3") & vbTab & iv.Isc.ToString("f3") _
                          & vbTab & iv.FF.ToString("f3") _
                          & vbTab & iv.MPPV.ToString("f3") & vbTab & iv.MPPI.ToString("f3") & vbTab & scanDirText)
@@ -247,14 +247,14 @@ Module mdlIO
         Else
             Dim fld As New VistaFolderBrowserDialog
             If fld.ShowDialog() Then
-                Dim daldr As String = fld.SelectedPath
+                Dim folderPath As String = fld.SelectedPath
 
-                If Directory.Exists(daldr) Then
+                If Directory.Exists(folderPath) Then
                     For Each iv In ivs
                         ' The name has one-second resolution. Two scans stamped in the same second
                         ' share a file name, and the later one overwrites the earlier.
                         Dim s = iv.timeStamp.ToString("MMddyy") + "_" + iv.timeStamp.ToString("HHmmss")
-                        saveIVscan(ch, iv, daldr + "\" + s + ".txt")
+                        saveIVscan(ch, iv, folderPath + "\" + s + ".txt")
                     Next
 
                 Else
@@ -443,19 +443,19 @@ Module mdlIO
                     Dim allfiles() As String = Directory.GetFiles(fn)
 
                     For i As Int32 = 0 To allfiles.Count - 1
-                        Dim strx As String = allfiles(i)
-                        Dim strx1 As String = strx.Substring(strx.LastIndexOf("\") + 1)
+                        Dim filePath As String = allfiles(i)
+                        Dim shortName As String = filePath.Substring(filePath.LastIndexOf("\") + 1)
                         Dim chars As String = "0123456789"
                         ' Only files whose names start with a digit are loaded as scans. This
                         ' matches the MMddyy_HHmmss names from saveSelectedIVdata and skips
                         ' Summary.txt and TimeStudyParm.txt. Loaded scans are appended to
                         ' ch.ivData, which is not cleared here.
-                        If chars.Contains(strx1.Substring(0, 1)) Then
+                        If chars.Contains(shortName.Substring(0, 1)) Then
 
                             ' channelIndex, ch.area and ch.lampPower are passed ByRef, so each
                             ' loaded file overwrites them with its own values. A file that cannot
                             ' be read adds Nothing to ivData.
-                            ch.ivData.Add(OpenIVFromfile(strx, channelIndex, ch.area, ch.lampPower))
+                            ch.ivData.Add(OpenIVFromfile(filePath, channelIndex, ch.area, ch.lampPower))
 
                         End If
 
@@ -510,11 +510,11 @@ Module mdlIO
 
         Dim nStr As String = ""
         Dim regex As New Regex(regexString, RegexOptions.IgnoreCase)
-        Dim matc1 As Match = regex.Match(str)
-        If matc1.Success Then
+        Dim numberMatch As Match = regex.Match(str)
+        If numberMatch.Success Then
             ' The pattern has no capture groups, so Groups holds only the whole match.
-            For i As Integer = 0 To matc1.Groups.Count - 1
-                Dim groupx As Group = matc1.Groups(i)
+            For i As Integer = 0 To numberMatch.Groups.Count - 1
+                Dim groupx As Group = numberMatch.Groups(i)
                 nStr = nStr & groupx.ToString
             Next
             ' The result is a Single, so only about 7 significant digits of the f7 current values

@@ -506,7 +506,7 @@ Module mdlMeasure
                 SMU(chCalcell.SMUindex).setToVFIX()
                 chCalcell.vpga = 0
                 chCalcell.cpga = 0
-                '2. set pga 0 0
+                'set pga 0 0
                 SMU(chCalcell.SMUindex).setVPGA(0)
                 chCalcell.currentRangeIndex = 0
                 SMU(chCalcell.SMUindex).setCPGA(0)
@@ -538,7 +538,7 @@ Module mdlMeasure
                 SMU(ch.SMUindex).setToVFIX()
                 ch.vpga = 0
                 ch.cpga = 0
-                '2. set pga 0 0
+                'set pga 0 0
                 SMU(ch.SMUindex).setVPGA(0)
                 ch.currentRangeIndex = 0
                 SMU(ch.SMUindex).setCPGA(0)
