@@ -219,8 +219,6 @@ Public Class clsSMU
                 Dim vgain As Integer = Math.Pow(2, mainVM.selectedChannel.voltRangeIndex)
                 Dim cgain As Integer = Math.Pow(2, mainVM.selectedChannel.currentRangeIndex)
 
-                Dim vmin As Double = mainVM.selectedChannel.Vmin
-                Dim vmax As Double = mainVM.selectedChannel.Vmax
                 Dim bytes() As Byte = {retMsg(3), retMsg(4), retMsg(5), retMsg(6)}
                 Dim byts() As Byte = {bytes(1), bytes(0), 0, 0}
                 Dim i As Integer = BitConverter.ToInt32(byts, 0)

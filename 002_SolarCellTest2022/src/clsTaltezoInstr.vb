@@ -61,11 +61,6 @@ Public Class clsTaltezoInstr
     ''' becoming the checksum.
     ''' </summary>
     Public Sub sendMsg(msg As Byte())
-        Dim s As String = "msg sent: "
-        For i = 0 To msg.Count - 1
-            s = s & Hex(msg(i)) & " "
-        Next
-
         Try
             ' The checksum is the low byte of 65536 minus the byte sum, and that sum counts byte 4
             ' as passed. For GetIDN, 0x66+0x10+0x34 = 170 and 65536-170 = 0xFF56, so byte 4 =
@@ -108,12 +103,6 @@ Public Class clsTaltezoInstr
         If Hex(Inbuffer(0)) = "66" And Hex(Inbuffer(9)) = "34" Then
             ' This is the same array, not a copy, so later bytes overwrite retMsg.
             retMsg = Inbuffer
-
-            Dim str As String = "msg received: "
-            For i = 0 To retMsg.Count - 1
-                str = str & Hex(retMsg(i)) & " "
-
-            Next
 
             If Inbuffer(1) = 1 Then
                 sw.Stop()
