@@ -4,7 +4,6 @@ Imports Microsoft.Win32
 Imports MvvmHelpers
 Imports Ookii.Dialogs.Wpf
 Imports SolarCellTest_2022.mdlDeclarations
-Imports WPF_Graph.Series
 
 Public Class wndSetupTimeStudy
     Private hr As Integer = 0
